@@ -37,7 +37,7 @@ static void parse_line(Line *line)
     char *mark;
 
     line->kind = KIND_OTHER;
-    line->name = copy;
+    line->name = s;
     line->value = NULL;
     if (*s == '[' && (mark = strchr(s, ']')) != NULL) {
         *mark = '\0';
@@ -109,13 +109,11 @@ int GetPrivateProfileString(const char *section, const char *key, const char *de
                             char *buffer, int size, const char *file)
 {
     int count, sectionAt, keyAt, length;
-    Line *lines = read_lines(file, &count);
+    Line *lines;
     const char *value = defaultValue != NULL ? defaultValue : "";
 
-    if (size <= 0) {
-        free_lines(lines, count);
-        return 0;
-    }
+    if (size <= 0) return 0;
+    lines = read_lines(file, &count);
     find_key(lines, count, section, key, &sectionAt, &keyAt);
     if (keyAt >= 0) value = lines[keyAt].value;
     length = strlen(value);
@@ -128,7 +126,7 @@ int GetPrivateProfileString(const char *section, const char *key, const char *de
 
 int WritePrivateProfileString(const char *section, const char *key, const char *value, const char *file)
 {
-    int count, sectionAt, keyAt, insertAt, i;
+    int count, sectionAt, keyAt, insertAt, i, open = 0;
     Line *lines = read_lines(file, &count);
     FILE *f;
 
@@ -145,17 +143,18 @@ int WritePrivateProfileString(const char *section, const char *key, const char *
         free_lines(lines, count);
         return 0;
     }
+    /* open: the last line written has no line ending, so what is added after it starts one. */
     for (i = 0; i <= count; i++) {
-        if (sectionAt >= 0 && keyAt < 0 && i == insertAt) fprintf(f, "%s=%s\r\n", key, value);
+        if (sectionAt >= 0 && keyAt < 0 && i == insertAt) fprintf(f, "%s%s=%s\r\n", open ? "\r\n" : "", key, value);
         if (i == count) break;
         if (i == keyAt) {
             fprintf(f, "%s=%s%s", key, value, lines[i].text + strcspn(lines[i].text, "\r\n"));
         } else {
             fputs(lines[i].text, f);
-            if (i == count - 1 && sectionAt < 0 && strchr(lines[i].text, '\n') == NULL) fputs("\r\n", f);
         }
+        open = strchr(lines[i].text, '\n') == NULL;
     }
-    if (sectionAt < 0) fprintf(f, "[%s]\r\n%s=%s\r\n", section, key, value);
+    if (sectionAt < 0) fprintf(f, "%s[%s]\r\n%s=%s\r\n", open ? "\r\n" : "", section, key, value);
     fclose(f);
     free_lines(lines, count);
     return 1;
