@@ -839,12 +839,12 @@ CheckCDCLogExit:
             bPassAll = False
         End If
 
-        If Directory.Exists(FILE_PATH_INFO_BOM) = True Then
+        If File.Exists(FILE_PATH_INFO_BOM) = False Then
             strResultDetail += vbTab & " missing : C:\System.sav\Info.bom" & vbNewLine
             bPassAll = False
         End If
 
-        If Directory.Exists(FILE_PATH_USER_RSTONE) = True Then
+        If File.Exists(FILE_PATH_USER_RSTONE) = False Then
             strResultDetail += vbTab & " missing : C:\IXVEVO\BIN\RStone_BBV.ini" & vbNewLine
             bPassAll = False
         End If
@@ -903,12 +903,12 @@ CheckCDCLogExit:
         End If
 
 
-        If Directory.Exists(FILE_PATH_BBV2_STAGE) Then
+        If File.Exists(FILE_PATH_BBV2_STAGE) = False Then
             strResultDetail += vbTab & " Process hasn't entered BBV2 Phase..." & vbNewLine
             bPassAll = False
         End If
 
-        If Directory.Exists(FILE_PATH_BBV_STAGE) Then
+        If File.Exists(FILE_PATH_BBV_STAGE) = False Then
             strResultDetail += vbTab & " Process skipped BBV(1)..." & vbNewLine
             bPassAll = False
         End If

@@ -114,8 +114,8 @@ Module IShield
             Call LogInfo(" strRegSubKey = " + strPath.ToString())
             regMyKeyVal = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strRegSubKey & strPath)
             ' "setup.log" is appended directly to InstallSource. The file is only found when
-            ' InstallSource ends with a backslash.
-            strInstallSource = regMyKeyVal.GetValue("InstallSource").ToString()
+            ' InstallSource ends with a backslash. A missing InstallSource reads as "".
+            strInstallSource = regMyKeyVal.GetValue("InstallSource", "").ToString()
             Call LogInfo(" InstallSource = " + strInstallSource)
             Call CheckLogFile(strInstallSource)
             Call LogInfo("")
@@ -193,7 +193,7 @@ Module IShield
                     Continue For
                 End If
                 'Make sure setup.exe does not passed... this is valid log path
-                sTemp = line.Substring(line.IndexOf("=") + 1, line.ToLower(mCi).IndexOf("\setup.exe ") - 9)
+                sTemp = line.Substring(line.IndexOf("=") + 1, line.ToLower(mCi).IndexOf("\setup.exe ") - line.IndexOf("=") - 1)
                 ' Folders that are missing, or that have no setup.iss or setup.log, are skipped
                 ' and do not count as failures.
                 If Not Directory.Exists(sTemp) Then

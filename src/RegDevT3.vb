@@ -54,8 +54,8 @@ Public Class RegDevT3
         '--[READ PREINCHK.INI]--- START
         Dim sTemp As New System.Text.StringBuilder(512)
         GetPrivateProfileString("PreinChk", "DEBUG", "0", sTemp, sTemp.Capacity, ".\PINChkT.ini")
-        ' DEBUG must be numeric for CInt. Only 1 turns on debug logging.
-        If CInt(sTemp.ToString()) = 1 Then g_bDebug = True
+        ' Only 1 turns on debug logging; a blank or non-numeric DEBUG counts as 0.
+        If Val(sTemp.ToString()) = 1 Then g_bDebug = True
         '--[READ PREINCHK.INI]--- END
 
         '--[GET IGNORE LIST]-- START
@@ -87,7 +87,7 @@ Public Class RegDevT3
         '--[READ REGDEVT.INI]--- START
         Dim sTemp As New System.Text.StringBuilder(512)
         GetPrivateProfileString("PreinChk", "DEBUG", "0", sTemp, sTemp.Capacity, g_strINIFile)
-        If CInt(sTemp.ToString()) = 1 Then g_bDebug = True
+        If Val(sTemp.ToString()) = 1 Then g_bDebug = True
         '--[READ REGDEVT.INI]--- END
 
         '--[DELETE LOG FILE]-- START

@@ -56,8 +56,8 @@ Public Class mainForm
         ' DEBUG mode
         nRet = GetPrivateProfileString("PreinChk", "DEBUG", "0", sb, sb.Capacity, g_strINIFile)
         ' The INI value is compared to the number 1, so "1" and "01" both turn debug on, and a
-        ' non-numeric value throws InvalidCastException.
-        If sb.ToString = 1 Then
+        ' blank or non-numeric value counts as 0.
+        If Val(sb.ToString) = 1 Then
             g_bDebug = True
         End If
 
@@ -67,9 +67,10 @@ Public Class mainForm
         End If
 
         ' C:\System.sav\Logs\PINChkT.log --> C:\System.sav\Logs\
-        Dim dir As String = g_strLogFile.Substring(0, g_strLogFile.LastIndexOf("\"))
+        Dim dir As String = g_strLogFile.Substring(0, Math.Max(g_strLogFile.LastIndexOf("\"), 0))
         ' A log at a drive root, e.g. "C:\PINChkT.log", gives "C:". The backslash is added so the
-        ' check and create act on the root "C:\" and not on the drive's current directory.
+        ' check and create act on the root "C:\" and not on the drive's current directory. A bare
+        ' file name gives "", so the current drive's root "\" is checked.
         If dir.Length < 3 Then
             dir = dir & "\"
         End If

@@ -29,10 +29,14 @@ Public Class CheckTests
         m_dir.Write("C:\system.sav\Flags\_5_2NDCP.flg", "")
         Assert.False(m_check.CheckProcessCompete())
         Assert.Contains("Logout might not complete", m_check.GetErrStr)
+        Assert.Contains("Process hasn't entered BBV2 Phase", m_check.GetErrStr)
+        Assert.Contains("Process skipped BBV(1)", m_check.GetErrStr)
         Assert.DoesNotContain("hasn't entered 2nd Capture", m_check.GetErrStr)
 
         m_dir.Write("C:\system.sav\Flags\RImage.flg", "")
         m_dir.Write("C:\system.sav\Flags\2ndSPEC.don", "")
+        m_dir.Write("C:\system.sav\Flags\_2_BBV_1.flg", "")
+        m_dir.Write("C:\system.sav\Flags\_3_BBV_2.flg", "")
         Assert.True(m_check.CheckProcessCompete())
     End Sub
 
@@ -134,6 +138,10 @@ Public Class CheckTests
     Public Sub CheckCommonFilesNeedsInstallLogOnlyWithoutTheMirFlag()
         Assert.False(m_check.CheckCommonFiles())
         Assert.Contains("missing : C:\System.sav\Util\Install.log", m_check.GetErrStr)
+        Assert.Contains("missing : C:\System.sav\Info.bom", m_check.GetErrStr)
+        Assert.Contains("missing : C:\IXVEVO\BIN\RStone_BBV.ini", m_check.GetErrStr)
+        m_dir.Write("C:\System.sav\Info.bom", "")
+        m_dir.Write("C:\IXVEVO\BIN\RStone_BBV.ini", "")
         m_dir.Write("C:\system.sav\Flags\RMinImg.flg", "")
         Assert.True(m_check.CheckCommonFiles())
     End Sub

@@ -13,13 +13,28 @@ Public Class JobTests
                     "ConfigManagerErrorCode=28", "PNPDeviceID=USB\VID_0BAD&PID_0001", "Description=Broken camera")
     End Sub
 
+    ' The files that CheckCommonFiles requires before the report is made.
+    Private Sub WriteReferenceFiles()
+        m_dir.Write("C:\System.sav\Info.bom", "[Info]", "SKUNumber=ABC123 X1")
+        m_dir.Write("C:\IXVEVO\BIN\RStone_BBV.ini", "[BIOS Strings]", "ProdNum=P123")
+    End Sub
+
+    ' Also with the INI beside the exe naming a bare LOGFILE and a blank DEBUG.
     <Fact>
     Public Sub Report()
         m_dir.Write("C:\System.sav\Util\Install.log", "setup.bto", "step timeout with 30s")
         m_dir.Write("MS_SystemInformation.txt", "BaseBoardProduct=8A1B", "BIOSVersion=F.10", "BIOSReleaseDate=01/02/2026")
+        WriteReferenceFiles()
         WriteDevices()
-        m_dir.Run("/s")
+        Dim appIni As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "\PINChkT.ini"
+        File.WriteAllText(appIni, "[PreinChk]" & vbCrLf & "LOGFILE=PINChkT.log" & vbCrLf & "DEBUG=" & vbCrLf)
+        Try
+            m_dir.Run("/s")
+        Finally
+            File.Delete(appIni)
+        End Try
         Dim report As String = m_dir.Read("C:\System.sav\Logs\PINChkT.txt")
+        Assert.Contains(" SKU Number     : ABC123", report)
         Assert.Contains(" System ID    : 8A1B", report)
         Assert.Contains("FAILED : checked DEVICE MANAGER for BANGED-OUT DEVICES", report)
         Assert.Contains("FAILED : checked TIMEOUT in INSTALL.LOG", report)
@@ -29,6 +44,7 @@ Public Class JobTests
     <Fact>
     Public Sub FbiReportLeavesOutDevicesAndInstallLogTimeouts()
         m_dir.Write("C:\System.sav\Util\Install.log", "setup.bto", "step timeout with 30s")
+        WriteReferenceFiles()
         WriteDevices()
         m_dir.Run("/fbi /s")
         Dim report As String = m_dir.Read("C:\System.sav\Logs\PINChkT.txt")
@@ -41,6 +57,7 @@ Public Class JobTests
     <Fact>
     Public Sub DeviceCheck()
         WriteDevices()
+        m_dir.Write(".\RegDevT.ini", "[PreinChk]", "DEBUG=")
         m_dir.Run("/dev")
         Dim log As String = m_dir.Read("c:\system.sav\Logs\RegDevT.log")
         Assert.Contains("[RegistryDevicesCheck]" & vbCrLf & "Result=FAILED", log)
@@ -54,17 +71,19 @@ Public Class JobTests
         m_dir.Write(folder & "\setup.log", setupLog)
     End Sub
 
+    ' The cia.ini key may be of any length.
     <Fact>
     Public Sub InstallShieldLogCheck()
         WriteSetup("C:\SWSetup\App1", True, "[ResponseResult]", "ResultCode=0")
         WriteSetup("C:\SWSetup\App2", True, "[ResponseResult]", "ResultCode=-3")
         m_dir.Write("C:\System.sav\util\cia.ini", "[BTOSProcessed]",
-                    "BTOS0001=C:\SWSetup\App1\setup.exe -s", "BTOS0002=C:\SWSetup\App2\setup.exe -s")
+                    "BTOS0001=C:\SWSetup\App1\setup.exe -s", "BTOS0002=C:\SWSetup\App2\setup.exe -s", "App2=C:\SWSetup\App2\setup.exe -s")
         m_dir.Run("/islog")
         Dim log As String = m_dir.Read("c:\system.sav\Logs\ISLogChkT.log")
         Assert.StartsWith("[IsLogCheck]" & vbCrLf & "RESULT=FAILED" & vbCrLf, log)
         Assert.Contains("LogFile1: C:\SWSetup\App1\setup.log => PASSED", log)
         Assert.Contains("LogFile2: C:\SWSetup\App2\setup.log => FAILED", log)
+        Assert.Contains("LogFile3: C:\SWSetup\App2\setup.log => FAILED", log)
     End Sub
 
     ' A setup.log without ResultCode counts as FAILED; a folder without setup.iss is passed over.
