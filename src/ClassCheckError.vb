@@ -260,10 +260,10 @@ CheckInstallLogExit:
                 strReturnedString = GetPrivateINIString("Info", "SKUNumber", "INVALID_SKU", strInfoBom)
                 ' SKUNumber is split on spaces: the revision is the text after the last space and
                 ' the SKU is the text before the first. For example, "ABC123 X1" gives SKU
-                ' "ABC123" and revision "X1". The value must contain a space, because with none
-                ' Remove(-1) throws, and that includes the INVALID_SKU default.
+                ' "ABC123" and revision "X1". A value with no space, such as the INVALID_SKU
+                ' default, gives itself as both.
                 strRevision = strReturnedString.Substring(strReturnedString.LastIndexOf(" ") + 1)
-                strReturnedString = strReturnedString.Remove(strReturnedString.IndexOf(" ")).Trim
+                strReturnedString = strReturnedString.Split(" "c)(0).Trim
             End If
 
             strModelName = GetPrivateINIString("BIOS Strings", "FullProductName", "INVALID_MODEL_NAME", strRstoneIni)

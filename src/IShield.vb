@@ -116,6 +116,7 @@ Module IShield
             ' "setup.log" is appended directly to InstallSource. The file is only found when
             ' InstallSource ends with a backslash. A missing InstallSource reads as "".
             strInstallSource = regMyKeyVal.GetValue("InstallSource", "").ToString()
+            regMyKeyVal.Close()
             Call LogInfo(" InstallSource = " + strInstallSource)
             Call CheckLogFile(strInstallSource)
             Call LogInfo("")

@@ -199,7 +199,7 @@ Public Class RegDevT3
                     g_nIgnoreList = g_nIgnoreList + 1
                     ' Keep the empty end marker right after the last entry.
                     g_arrStrIgnoreDev(g_nIgnoreList) = ""
-                    If g_nIgnoreList > 100 Then
+                    If g_nIgnoreList >= 100 Then
                         'Read only 100
                         Exit Function
                     End If

@@ -113,9 +113,8 @@ Public Class mainForm
 
         Dim fdate As DateTime = Now
         Dim strCui As New System.Globalization.CultureInfo("en-US")
-        ' Fixed en-US keeps month names English on any locale. "hh" is 12-hour with no AM/PM, so
-        ' 02 can mean 2 AM or 2 PM.
-        Dim date_time As String = "[" & fdate.ToString("MMM dd, yyyy  hh:mm:ss.fff", strCui) & "]  "
+        ' Fixed en-US keeps month names English on any locale. "HH" is the 24-hour clock.
+        Dim date_time As String = "[" & fdate.ToString("MMM dd, yyyy  HH:mm:ss.fff", strCui) & "]  "
 
         ' Check the FBI mode - commandline
         If InStr(Command.ToLower(strCui), "/fbi") > 0 Then
