@@ -153,7 +153,7 @@ Module IShield
 
     Private Sub LogInfo(ByVal strMessage As String)
         Try
-            My.Computer.FileSystem.WriteAllText(PATH_LOGFILE, strMessage + ChrW(13) + ChrW(10), True)
+            My.Computer.FileSystem.WriteAllText(PATH_LOGFILE, strMessage + vbCrLf, True)
         Catch ex As Exception
         End Try
     End Sub

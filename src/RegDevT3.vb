@@ -123,14 +123,14 @@ Public Class RegDevT3
                 If IsIgnore(objItem("PNPDeviceID").ToString()) = False Then
                     strLogInfo = ""
                     ' g_nFailNumber counts up from 0 and is never reset between calls.
-                    strLogInfo = "FAILED DEVICE #" + g_nFailNumber.ToString() + ":" + ChrW(13) + ChrW(10)
+                    strLogInfo = "FAILED DEVICE #" + g_nFailNumber.ToString() + ":" + vbCrLf
                     ' Description can be null, so a fixed text is logged instead.
                     If Not objItem("Description") = Nothing Then
-                        strLogInfo = strLogInfo + "Description  : " + objItem("Description").ToString() + ChrW(13) + ChrW(10)
+                        strLogInfo = strLogInfo + "Description  : " + objItem("Description").ToString() + vbCrLf
                     Else
-                        strLogInfo = strLogInfo + "Description  : Unknown Device" + ChrW(13) + ChrW(10)
+                        strLogInfo = strLogInfo + "Description  : Unknown Device" + vbCrLf
                     End If
-                    strLogInfo = strLogInfo + "PNPDeviceID  : " + objItem("PNPDeviceID").ToString() + ChrW(13) + ChrW(10)
+                    strLogInfo = strLogInfo + "PNPDeviceID  : " + objItem("PNPDeviceID").ToString() + vbCrLf
                     strLogInfo = strLogInfo + "Code         : [" + objItem("ConfigManagerErrorCode").ToString() + "]"
                     LogInfo(strLogInfo)
                     LogInfo("")
@@ -221,14 +221,14 @@ Public Class RegDevT3
     ''' </summary>
     Private Sub LogInfo(ByVal strMessage As String)
         Try
-            My.Computer.FileSystem.WriteAllText(g_strLogFile, strMessage + ChrW(13) + ChrW(10), True)
+            My.Computer.FileSystem.WriteAllText(g_strLogFile, strMessage + vbCrLf, True)
         Catch ex As Exception
         End Try
     End Sub
 
     Private Sub LogDebugInfo(ByVal strMessage As String)
         Try
-            My.Computer.FileSystem.WriteAllText(g_strDBGLogFile, strMessage + ChrW(13) + ChrW(10), True)
+            My.Computer.FileSystem.WriteAllText(g_strDBGLogFile, strMessage + vbCrLf, True)
         Catch ex As Exception
         End Try
     End Sub
