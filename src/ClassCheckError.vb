@@ -60,7 +60,7 @@ Public Class ClassCheckError
     Const FILE_PATH_BBV_STAGE As String = "C:\system.sav\Flags\_2_BBV_1.flg"
     Const FILE_PATH_BBV2_STAGE As String = "C:\system.sav\Flags\_3_BBV_2.flg"
     Const FILE_PATH_2NDCAP_STAGE As String = "C:\system.sav\Flags\_5_2NDCP.flg"
-    Const FILE_PATH_UIA962_STAGE As String = "C:\system.sav\Flags\_9_2NDCP.flg"
+    Const FILE_PATH_2NDCAP_DONE_STAGE As String = "C:\system.sav\Flags\_9_2NDCP.flg"
     Const FILE_PATH_2ndSpc_DONE_STAGE As String = "C:\system.sav\Flags\2ndSPEC.don"
     Const FILE_PATH_LOGOUT_STAGE As String = "C:\system.sav\Flags\_A_LOGOUT.flg"
 
@@ -891,7 +891,7 @@ CheckCDCLogExit:
             bPassAll = False
         End If
 
-        If File.Exists(FILE_PATH_UIA962_STAGE) = False And _
+        If File.Exists(FILE_PATH_2NDCAP_DONE_STAGE) = False And _
            File.Exists(FILE_PATH_RECOVERY_FLAG) = False Then
             strResultDetail += vbTab & " 2nd Capture Phase might not complete..." & vbNewLine
             bPassAll = False
