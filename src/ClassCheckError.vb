@@ -95,7 +95,6 @@ Public Class ClassCheckError
     ''' is always True here, so pass/fail comes only from the return value.
     ''' </summary>
     Public Function CheckBSOD() As Boolean
-        Dim bResult As Boolean = False
         Dim bPassed As Boolean = True
         ' Expects SystemRoot to be set; if it is unset, ToString throws.
         Dim strOSDir As String = Environment.GetEnvironmentVariable("SystemRoot").ToString
@@ -121,8 +120,7 @@ Public Class ClassCheckError
         g_bResult = True
         g_nReturn = 0
         g_strString = strResultSummary & strResultDetail
-        bResult = bPassed
-        Return bResult
+        Return bPassed
     End Function
 
     Public Function CheckInstallLog() As Boolean
@@ -197,12 +195,9 @@ CheckInstallLogExit:
 
     Public Function CheckCommonInfo(Optional ByVal bFBI As Boolean = False) As Boolean
         Dim bResult As Boolean = False
-        Dim strPrimaryNum As Integer = 0
-        Dim strSecondaryNum As Integer = 0
         Dim strBrandName, strSKU, strSKUString, strModelName, strReturnedString, strHWSKU, strOption As String
         Dim strRevision As String
         Dim strResult As String
-        Dim strTempString As StringBuilder = New StringBuilder(512)
         Dim strInfoBom, strRstoneIni As String
         Dim bR113 As Boolean = False
 
@@ -293,7 +288,7 @@ CheckInstallLogExit:
         End If
 
         ' The OS name is appended in both layouts, after two blank lines.
-        strResult = strResult + vbNewLine + vbNewLine + " OS Info  : " + My.Computer.Info.OSFullName.ToString + vbNewLine
+        strResult = strResult + vbNewLine + vbNewLine + " OS Info  : " + My.Computer.Info.OSFullName + vbNewLine
         g_bResult = True
         g_nReturn = 0
         g_strString = strResult
@@ -562,7 +557,6 @@ CheckBadLineExit:
     ''' returns True.
     ''' </summary>
     Public Function CheckHDDFreeSpaceAtUnbundle() As Boolean
-        Dim bResult As Boolean = False
         Dim strResult As String
         Dim CheckName As String = "checked HDD FREE SPACE during UNBUNDLE"
 
@@ -580,12 +574,10 @@ CheckBadLineExit:
         g_bResult = True
         g_nReturn = 0
         g_strString = strResult
-        bResult = True
-        Return bResult
+        Return True
     End Function
 
     Public Function CheckScreenSave() As Boolean
-        Dim bResult As Boolean = False
         Dim strResult As String
 
         InitVal()
@@ -602,8 +594,7 @@ CheckBadLineExit:
         g_bResult = True
         g_nReturn = 0
         g_strString = strResult
-        bResult = True
-        Return bResult
+        Return True
     End Function
 
 
@@ -612,13 +603,10 @@ CheckBadLineExit:
     ''' Values over 511 characters are truncated by the 512-character buffer.
     ''' </summary>
     Public Function GetPrivateINIString(ByVal strAppName As String, ByVal strKeyName As String, ByVal strDefault As String, ByVal strFileName As String) As String
-        Dim strReturn As String = strDefault
         Dim strBuf As New StringBuilder(512)
-        Dim nRet As Integer = 0
 
-        nRet = GetPrivateProfileString(strAppName, strKeyName, strDefault, strBuf, strBuf.Capacity, strFileName)
-        strReturn = strBuf.ToString.Trim
-        Return strReturn
+        GetPrivateProfileString(strAppName, strKeyName, strDefault, strBuf, strBuf.Capacity, strFileName)
+        Return strBuf.ToString.Trim
     End Function
 
     '20100719 changed make new instance for pintokens
@@ -647,7 +635,6 @@ CheckBadLineExit:
 
     'Get System ID and BIOS Ver
     Public Function GetBIOSInfo() As String
-        Dim bResult As String = ""
         Dim searcher As ManagementObjectSearcher
         Dim queryObj As ManagementObject
         Dim strResult As String = ""
@@ -660,8 +647,7 @@ CheckBadLineExit:
             strResult += " BIOS Ver     : " & queryObj("BIOSVersion") & " (" & queryObj("BIOSReleaseDate") & ")" & vbNewLine
         Next
 
-        bResult = strResult
-        Return bResult
+        Return strResult
     End Function
 
     ''' <summary>
@@ -710,7 +696,7 @@ CheckBadLineExit:
         Dim bPassedAllRows As Boolean = False
         Dim bResults As Boolean = False
         Dim strLineData() As String
-        Dim intCnt1, intCnt2 As Integer
+        Dim intCnt2 As Integer
         Dim ThisLine, ThisRowName, ThisRowResult, strResult, strResultAll As String
         Dim CheckName As String = "checked CDC-Check"
 
@@ -735,7 +721,6 @@ CheckBadLineExit:
 
         strResult = ""
         strResultAll = ""
-        intCnt1 = 0
 
         For Each ThisLine In strLineData
             If bResults Then
@@ -826,7 +811,6 @@ CheckCDCLogExit:
         Dim bPassAll As Boolean
         Dim strResultDetail As String = ""
         Dim strResultSummary As String = ""
-        Dim bReturn As Boolean = False
         Dim CheckName As String = "checked for EXISTENCE of MAJOR LOG FILES :"
 
         bPassAll = True
@@ -858,9 +842,8 @@ CheckCDCLogExit:
         g_bResult = bPassAll
         g_nReturn = 0
         g_strString = strResultSummary & strResultDetail
-        bReturn = bPassAll
 
-        Return bReturn
+        Return bPassAll
     End Function
 
     ''' <summary>
@@ -872,7 +855,6 @@ CheckCDCLogExit:
         Dim bPassAll As Boolean
         Dim strResultDetail As String = ""
         Dim strResultSummary As String = ""
-        Dim bReturn As Boolean = False
         Dim CheckName As String = "checked for PROCESS COMPLETE"
 
         bPassAll = True
@@ -922,9 +904,8 @@ CheckCDCLogExit:
         g_bResult = bPassAll
         g_nReturn = 0
         g_strString = strResultSummary & strResultDetail
-        bReturn = bPassAll
 
-        Return bReturn
+        Return bPassAll
     End Function
 
     ''' <summary>
@@ -933,7 +914,6 @@ CheckCDCLogExit:
     Public Function CheckWinSAT() As Boolean
         Dim bPassAll As Boolean
         Dim strResultDetail As String = ""
-        Dim bReturn As Boolean = False
         Dim CheckName As String = "checked for WinSAT"
 
         bPassAll = False
@@ -950,9 +930,8 @@ CheckCDCLogExit:
         g_bResult = bPassAll
         g_nReturn = 0
         g_strString = strResultDetail
-        bReturn = bPassAll
 
-        Return bReturn
+        Return bPassAll
     End Function
 
     ''' <summary>

@@ -21,16 +21,11 @@ Module IShield
                                           ByVal strKeyName As String, _
                                           ByVal strDefault As String, _
                                           ByVal strFileName As String) As String
-        Dim strResult As String = strDefault
-        Dim intReturn As Integer = 0
         Dim sTemp As New System.Text.StringBuilder(512)
 
-        intReturn = GetPrivateProfileString(strAppName, strKeyName, strDefault, sTemp, sTemp.Capacity, strFileName)
+        GetPrivateProfileString(strAppName, strKeyName, strDefault, sTemp, sTemp.Capacity, strFileName)
 
-        strResult = sTemp.ToString().Trim
-
-
-        Return strResult
+        Return sTemp.ToString().Trim
     End Function
     Public Function Init() As Boolean
         Init = True
@@ -68,7 +63,6 @@ Module IShield
 
     Public Function SearchInstallSheildSetupFromReg() As Boolean
         SearchInstallSheildSetupFromReg = False
-        Dim regHKLM As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
         Dim regMyKey As Microsoft.Win32.RegistryKey, regMyKeyVal As Microsoft.Win32.RegistryKey
 
         Dim strRegSubKey = "", bIsOS64bit As Boolean
@@ -111,7 +105,7 @@ Module IShield
             If Not strPath.ToLower(mCi).StartsWith("installshield_{") Then
                 Continue For
             End If
-            Call LogInfo(" strRegSubKey = " + strPath.ToString())
+            Call LogInfo(" strRegSubKey = " + strPath)
             regMyKeyVal = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strRegSubKey & strPath)
             ' "setup.log" is appended directly to InstallSource. The file is only found when
             ' InstallSource ends with a backslash. A missing InstallSource reads as "".
@@ -161,8 +155,7 @@ Module IShield
     '-- ENTRY POINT
     Public Function CheckInstallLog() As Boolean
         Dim bFoundBTOS As Boolean
-        Dim bStart As Boolean
-        Dim bSearchIS As Boolean, bPassed As Boolean, nLogNum As Integer
+        Dim bPassed As Boolean, nLogNum As Integer
 
         ' Returns False only when cia.ini is missing. The pass or fail outcome goes to
         ' IsLogCheck/RESULT.
@@ -173,7 +166,7 @@ Module IShield
         End If
 
         Dim strlines() As String = System.IO.File.ReadAllLines(FILE_PATH_CIA_INI)
-        bSearchIS = True : bFoundBTOS = False
+        bFoundBTOS = False
         ' bPassed starts True, so a file with no usable setup.exe lines gives PASSED.
         nLogNum = 0 : bPassed = True
 

@@ -18,16 +18,11 @@ Public Class RegDevT3
                                           ByVal strKeyName As String, _
                                           ByVal strDefault As String, _
                                           ByVal strFileName As String) As String
-        Dim strResult As String = strDefault
-        Dim intReturn As Integer = 0
         Dim sTemp As New System.Text.StringBuilder(512)
 
-        intReturn = GetPrivateProfileString(strAppName, strKeyName, strDefault, sTemp, sTemp.Capacity, strFileName)
+        GetPrivateProfileString(strAppName, strKeyName, strDefault, sTemp, sTemp.Capacity, strFileName)
 
-        strResult = sTemp.ToString().Trim
-
-
-        Return strResult
+        Return sTemp.ToString().Trim
     End Function
 
     Private g_strLogFile As String = "c:\system.sav\Logs\RegDevT.log"
@@ -121,7 +116,6 @@ Public Class RegDevT3
             ' failure.
             If objItem("ConfigManagerErrorCode") <> "0" And objItem("ConfigManagerErrorCode") <> "45" Then
                 If IsIgnore(objItem("PNPDeviceID").ToString()) = False Then
-                    strLogInfo = ""
                     ' g_nFailNumber counts up from 0 and is never reset between calls.
                     strLogInfo = "FAILED DEVICE #" + g_nFailNumber.ToString() + ":" + vbCrLf
                     ' Description can be null, so a fixed text is logged instead.

@@ -46,15 +46,13 @@ Public Class mainForm
 
     Private Function GetLogFilename() As Boolean
 
-        Dim nRet As Integer = 0
-
         Dim sb As StringBuilder = New StringBuilder(512)
         ' The buffer is reused for each read, and values longer than 511 characters are cut off.
-        nRet = GetPrivateProfileString("PreinChk", "LOGFILE", "NO_LOG", sb, sb.Capacity, g_strINIFile)
+        GetPrivateProfileString("PreinChk", "LOGFILE", "NO_LOG", sb, sb.Capacity, g_strINIFile)
         g_strLogFile = sb.ToString
 
         ' DEBUG mode
-        nRet = GetPrivateProfileString("PreinChk", "DEBUG", "0", sb, sb.Capacity, g_strINIFile)
+        GetPrivateProfileString("PreinChk", "DEBUG", "0", sb, sb.Capacity, g_strINIFile)
         ' The INI value is compared to the number 1, so "1" and "01" both turn debug on, and a
         ' blank or non-numeric value counts as 0.
         If Val(sb.ToString) = 1 Then
@@ -339,9 +337,6 @@ Public Class mainForm
             strINIFile = PATH_APP_INI
         End If
 
-        Dim nRet As Integer = 0
-        Dim bAllPassed As Boolean = True
-        Dim nReserved As Integer = 0
         Dim sb As StringBuilder = New StringBuilder(512)
 
         ' GET LOG FILENAME
@@ -349,7 +344,7 @@ Public Class mainForm
         ' This replaces the name GetLogFilename just set. It reads strINIFile, which may be the
         ' PATH_APP_INI fallback, while GetLogFilename always reads g_strINIFile. A missing key
         ' leaves "NO_LOG" here, and that default is not replaced.
-        nRet = GetPrivateProfileString("PreinChk", "LOGFILE", "NO_LOG", sb, sb.Capacity, strINIFile)
+        GetPrivateProfileString("PreinChk", "LOGFILE", "NO_LOG", sb, sb.Capacity, strINIFile)
         g_strLogFile = sb.ToString
 
         ' /DEV - Register the Tools - DEVICE TOOL
